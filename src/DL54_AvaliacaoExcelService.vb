@@ -1,10 +1,10 @@
 Imports System.Linq
-Imports GalmelioDal.IdentOrmModel
-Imports GalmelioMais.Core.Shared
-Imports GalmelioServices
-Imports GalmelioServices.API.Alunos
-Imports GalmelioServices.API.Turmas
-Imports GalmelioServices.DALDTOs
+Imports InovarDal.IdentOrmModel
+Imports InovarMais.Core.Shared
+Imports InovarServices
+Imports InovarServices.API.Alunos
+Imports InovarServices.API.Turmas
+Imports InovarServices.DALDTOs
 Imports ManageExcel
 Imports NPOI.SS.UserModel
 

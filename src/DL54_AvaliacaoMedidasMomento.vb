@@ -14,7 +14,7 @@ Public Class DL54_AvaliacaoMedidasMomento
     ''' </summary>
     Public Sub Calcular(notaAnterior As String, notaAtual As String)
         If Not String.IsNullOrWhiteSpace(notaAnterior) AndAlso Not String.IsNullOrWhiteSpace(notaAtual) Then
-            Dim util = New GalmelioServices.GLOBAL_.UtilService()
+            Dim util = New InovarServices.GLOBAL_.UtilService()
             Dim anterior As Integer = util.CInteger(notaAnterior, -1)
             Dim atual As Integer = util.CInteger(notaAtual, -1)
             If anterior = -1 OrElse atual = -1 Then

@@ -115,7 +115,7 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
         'inicilizar tipo
         Dim series As List(Of Dl54_DadosGraficoSerieValores) = GetSeriesTipos()
         ' Classes are listed by name, and the legends follow that order.
-        For Each turma In turmas.OrderBy(Function(x) x.Turma)
+        For Each turma As DL54_Turma In turmas.OrderBy(Function(x) x.Turma)
 
             Dim avals As List(Of DL54_EstatisticaAvaliacao) = avalsLook(turma.IdTurma).ToList
 

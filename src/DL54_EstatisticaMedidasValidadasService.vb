@@ -107,6 +107,37 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
 #End Region
 
+#Region "Relatório"
+
+    ''' <summary>
+    ''' The report data of every distribution, from one run of GetDistribuicoes: tables and charts by
+    ''' moment, cycle and year, then per moment the charts by class of each year and by measure category,
+    ''' the pass rates, and the basic (scale of 5) and secondary (scale of 20) averages, minima and maxima.
+    ''' </summary>
+    Public Function GetDadosRelatorio() As List(Of Relatorios.Alunos.EB209j.Dados)
+        Dim dist = GetDistribuicoes()
+        Dim result As New List(Of Relatorios.Alunos.EB209j.Dados)
+        Dim graficos = Sub(lst As IEnumerable(Of Subreport_Grafico.Grafico)) result.AddRange(lst.Select(Function(g) New Relatorios.Alunos.EB209j.Dados With {.Grafico = g}))
+
+        Dim porMomento = ToReportTableAndChartsByMomento("Alunos com medidas por momento", "Momento", dist.Momento, Subreport_Grafico.ETipoGrafico.Colunas)
+        result.Add(porMomento.Item1)
+        graficos(porMomento.Item2)
+        result.Add(ToReportTableAndChart("Alunos com medidas por ciclo", "Ciclo", dist.Ciclo, Subreport_Grafico.ETipoGrafico.Colunas))
+        result.Add(ToReportTableAndChart("Alunos com medidas por ano", "Ano", dist.Ano, Subreport_Grafico.ETipoGrafico.Colunas))
+        graficos(ToReportCharts("Alunos com medidas por turma (%) - ", Subreport_Grafico.ETipoGrafico.Barras, dist.AnoTurma, Nothing))
+        graficos(ToReportCharts("Alunos por tipo de medida (%) - ", Subreport_Grafico.ETipoGrafico.Barras, dist.TipoMedidas, Nothing))
+        result.Add(ToReportChart("Percentagem de positivas", Subreport_Grafico.ETipoGrafico.Colunas, dist.Positivas, Nothing))
+        graficos(ToReportCharts("Ensino básico - média - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MediasBasico, Nothing, 5))
+        graficos(ToReportCharts("Ensino básico - mínima - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MinimasBasico, Nothing, 5))
+        graficos(ToReportCharts("Ensino básico - máxima - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MaximasBasico, Nothing, 5))
+        graficos(ToReportCharts("Ensino secundário - média - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MediasSecundario, Nothing, 20))
+        graficos(ToReportCharts("Ensino secundário - mínima - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MinimasSecundario, Nothing, 20))
+        graficos(ToReportCharts("Ensino secundário - máxima - ", Subreport_Grafico.ETipoGrafico.Colunas, dist.MaximasSecundario, Nothing, 20))
+        Return result
+    End Function
+
+#End Region
+
 #Region "Distribuições"
 
     ''' <summary>
@@ -419,7 +450,7 @@ Public Class DL54_EstatisticaMedidasValidadasService
         Dim groupby = res.SelectMany(Function(x) x.Valores).GroupBy(Function(x) x.Descricao)
         For Each grp In groupby
             Dim total = grp.Sum(Function(x) x.Total)
-            For Each val In grp
+            For Each val As HelperValores In grp
                 val.Percentagem = Percent(val.Total, total)
             Next
         Next
