@@ -78,7 +78,8 @@ End Namespace
 
 Namespace InovarMais.Avaliacoes.V3
 
-    Public Class AvaliacaoDescritiva
+    ''' <summary>What an evaluation record and a descriptive one share.</summary>
+    Public MustInherit Class RegistoDeAvaliacao
         Public Property Actividade As String
         Public Property Aluno As String
         Public Property Ano As Integer
@@ -91,22 +92,15 @@ Namespace InovarMais.Avaliacoes.V3
         Public Property Professor As String
         Public Property Turma As String
         Public Property Matricula As String
+    End Class
+
+    Public Class AvaliacaoDescritiva
+        Inherits RegistoDeAvaliacao
         Public Property Descricao As String
     End Class
 
     Public Class Avaliacao
-        Public Property Actividade As String
-        Public Property Aluno As String
-        Public Property Ano As Integer
-        Public Property AnoLectivo As Integer
-        Public Property AplicacaoOrigem As Core.Shared.AppItem
-        Public Property Data As Date
-        Public Property Disciplina As String
-        Public Property Escola As Integer
-        Public Property Momento As String
-        Public Property Professor As String
-        Public Property Turma As String
-        Public Property Matricula As String
+        Inherits RegistoDeAvaliacao
         Public Property NotaValor As String
         Public Property NotaDescricao As String
     End Class
@@ -154,18 +148,19 @@ Namespace InovarMais.Avaliacoes.V3
                                                                a.Momento = momento.ToString AndAlso a.Actividade = actividade).ToList()
         End Function
 
-        ''' <summary>A save replaces the record of the same student, subject, moment and activity.</summary>
         Public Sub GravarAvaliacoes(avaliacoes As List(Of Avaliacao))
-            For Each av In avaliacoes
-                EscolaStore.Avaliacoes.RemoveAll(Function(a) a.Aluno = av.Aluno AndAlso a.Disciplina = av.Disciplina AndAlso a.Momento = av.Momento AndAlso a.Actividade = av.Actividade)
-                EscolaStore.Avaliacoes.Add(av)
-            Next
+            Gravar(EscolaStore.Avaliacoes, avaliacoes)
         End Sub
 
         Public Sub GravarAvaliacoesDescritivas(avaliacoes As List(Of AvaliacaoDescritiva), apagarVazias As Boolean, substituir As Boolean)
-            For Each av In avaliacoes
-                EscolaStore.AvaliacoesDescritivas.RemoveAll(Function(a) a.Aluno = av.Aluno AndAlso a.Disciplina = av.Disciplina AndAlso a.Momento = av.Momento AndAlso a.Actividade = av.Actividade)
-                EscolaStore.AvaliacoesDescritivas.Add(av)
+            Gravar(EscolaStore.AvaliacoesDescritivas, avaliacoes)
+        End Sub
+
+        ''' <summary>A save replaces the record of the same student, subject, moment and activity.</summary>
+        Private Shared Sub Gravar(Of T As RegistoDeAvaliacao)(guardados As List(Of T), registos As List(Of T))
+            For Each av In registos
+                guardados.RemoveAll(Function(a) a.Aluno = av.Aluno AndAlso a.Disciplina = av.Disciplina AndAlso a.Momento = av.Momento AndAlso a.Actividade = av.Actividade)
+                guardados.Add(av)
             Next
         End Sub
     End Class
