@@ -135,7 +135,7 @@ Namespace InovarMais.Avaliacoes.V3
         End Function
 
         Public Function ListarAvaliacoesDoAnoLetivoEActividades(anoLetivo As Integer, actividades As IEnumerable(Of String)) As IEnumerable(Of Avaliacao)
-            Return EscolaStore.Avaliacoes.Where(Function(a) a.AnoLectivo = anoLetivo AndAlso actividades.Contains(a.Actividade)).ToList()
+            Return EscolaStore.Avaliacoes.Where(Function(a) a.AnoLectivo = anoLetivo AndAlso a.AplicacaoOrigem = _app AndAlso actividades.Contains(a.Actividade)).ToList()
         End Function
 
         Public Function ListarAvaliacoesDoAlunoTurmaMomentoActividade(idAluno As Integer, idTurma As Integer, momento As Integer, actividade As String) As IEnumerable(Of Avaliacao)
