@@ -33,7 +33,7 @@ Namespace ManageExcel
         Private _linha As Integer
 
         Public Sub CreatSingleShet(nome As String)
-            _sheet = _workbook.CreateSheet(nome)
+            _sheet = _workbook.CreateSheet(WorkbookUtil.CreateSafeSheetName(nome))
             _linha = 0
         End Sub
 
