@@ -8,14 +8,13 @@ Module Program
         Directory.CreateDirectory(pasta)
         File.Delete(Path.Combine(pasta, "dl54.db"))
         InovarDal.IdentDataConnection.ConnectionString = "Data Source=" & Path.Combine(pasta, "dl54.db")
-        Using conn = InovarDal.IdentDataConnection.DBFactory.OpenDbConnection(), cmd = conn.CreateCommand()
-            cmd.CommandText = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DL54.sql")) &
-                " insert into DL54_Medida (Id, IdCategoria) values (1, 1);"
+        Using conn = InovarDal.IdentDataConnection.DBFactory.OpenDbConnection()
+            conn.Execute(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DL54.sql")))
+            conn.Execute("insert into DL54_Medida (Id, IdCategoria) values (@id, @idCategoria)", New With {.id = 1, .idCategoria = 1})
             For Each idAluno In {1, 2, 3}
-                cmd.CommandText &= String.Format(" insert into DL54_Processo (Id, IdAluno, AnoLetivo, Ativo) values ({0}, {0}, 2024, 1);" &
-                                                 " insert into dl54_ProcessoMedidas (IdProcesso, IdMedida, Decidida) values ({0}, 1, 1);", idAluno)
+                conn.Execute("insert into DL54_Processo (Id, IdAluno, AnoLetivo, Ativo) values (@idAluno, @idAluno, @anoLetivo, 1); " &
+                             "insert into dl54_ProcessoMedidas (IdProcesso, IdMedida, Decidida) values (@idAluno, 1, 1)", New With {idAluno, .anoLetivo = 2024})
             Next
-            cmd.ExecuteNonQuery()
         End Using
 
         EscolaStore.Turmas.Add(New EscolaStore.Turma With {.Id = 1, .Turma = "A", .Nome = "7.º A", .IdAno = 7, .AnoLetivo = 2024})

@@ -209,7 +209,7 @@ Public Class DL54_EquipaEMAEIService
             Return InovarServices.ValidationResult.NotValidResult("Não existem elementos EMAEI a recuperar.")
         End If
 
-        ' This loop edits the row objects of equipaToRestore, the only ones saved. Id is reset to 0 and the
+        ' This loop edits the rows of equipaToRestore, the only ones saved. Id is reset to 0 and the
         ' audit fields are cleared, so last year's identity and modification stamps are not
         ' carried into the new year.
         For Each item In equipaToRestore
