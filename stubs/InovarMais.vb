@@ -106,11 +106,9 @@ Namespace InovarMais.Avaliacoes.V3
     End Class
 
     Public Class API
-        Private ReadOnly _user As String
         Private ReadOnly _app As Core.Shared.AppItem
 
         Public Sub New(user As String, app As Core.Shared.AppItem)
-            _user = user
             _app = app
         End Sub
 
