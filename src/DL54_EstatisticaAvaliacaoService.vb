@@ -130,7 +130,7 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
 
         Return New Dl54_DadosGrafico With {
-            .LegendasSeries = legendas.Distinct.ToList,
+            .LegendasSeries = legendas,
             .ValueSeries = series,
             .AlunosConsiderados = NumDeParticipantes
         }
@@ -166,11 +166,11 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
         Next
         'num referente ao alunos da turma
-        Dim NumDeParticipantes = _avalsMomento(momento).Select(Function(x) x.Aluno.Id).Distinct.Count
+        Dim NumDeParticipantes = avalsLook.SelectMany(Function(x) x).Select(Function(x) x.Aluno.Id).Distinct.Count
 
 
         Return New Dl54_DadosGrafico With {
-            .LegendasSeries = legendas.Distinct.ToList,
+            .LegendasSeries = legendas,
             .ValueSeries = series,
             .AlunosConsiderados = NumDeParticipantes
         }
@@ -212,7 +212,7 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
 
         Return New Dl54_DadosGrafico With {
-            .LegendasSeries = legendas.Distinct.ToList,
+            .LegendasSeries = legendas,
             .ValueSeries = series,
             .AlunosConsiderados = NumDeParticipantes
         }

@@ -88,11 +88,11 @@ Public Class DL54_EstatisticaMedidasValidadasService
                 Next
             Next
 
-            ' Requires at least one moment with a warehouse period. The first entry of _momentos
-            ' is the earliest moment, and it is taken despite the variable's name. Only measures
-            ' with no validation date get this order. Dated measures that fell outside every
-            ' window keep 0, and since every filter uses "<=", they count in every moment.
-            Dim ultimoMomento As Integer = _momentos.FirstOrDefault.Ordem
+            ' The last entry of _momentos is the latest moment (0 when no moment has a warehouse
+            ' period). Only measures with no validation date get this order. Dated measures that
+            ' fell outside every window keep 0, and since every filter uses "<=", they count in
+            ' every moment.
+            Dim ultimoMomento As Integer = _momentos.Select(Function(x) x.Ordem).LastOrDefault
             For Each aluno In alunosProcesso.SelectMany(Function(x) x.Medidas).Where(Function(z) z.MomentoAvaliacao = 0)
                 If Not aluno.DataValidacao.HasValue Then
                     aluno.MomentoAvaliacao = ultimoMomento
@@ -147,7 +147,7 @@ Public Class DL54_EstatisticaMedidasValidadasService
     Private Function GetDistribuicoes() As Distribuicoes
         ' Students in these situations are left out of the warehouse totals used as the base for
         ' each moment.
-        Dim sitios = {DW.RegistrationSituationEnum.Assiduo, DW.RegistrationSituationEnum.Transferido, DW.RegistrationSituationEnum.TransferidoSemHorario, DW.RegistrationSituationEnum.Anulado, DW.RegistrationSituationEnum.RetidoPorExclusaoPorFaltas}
+        Dim sitios = {DW.RegistrationSituationEnum.Transferido, DW.RegistrationSituationEnum.TransferidoSemHorario, DW.RegistrationSituationEnum.Anulado, DW.RegistrationSituationEnum.RetidoPorExclusaoPorFaltas}
 
         Dim resultado As New Distribuicoes
         resultado.Ciclo = GetDistribuicaoCiclo()

@@ -53,6 +53,10 @@ Public Class EstatisticaAvaliacaoServiceTests
         Assert.Equal({"A", "B"}, g.LegendasSeries)
         Assert.Equal({"Não aplicável:0|25", "Eficazes:66.67|25", "Pouco eficazes:0|50", "Nada eficazes:33.33|0"}, Valores(g))
         Assert.Equal(4, g.AlunosConsiderados)
+        ' A class of another year with the same name is a legend of its own.
+        AddTurma(3, "A", 9) : AddOferta(300, 3, 5, "MAT") : AddAluno(5, "Luís", 3, 1)
+        Guardar(Avaliar(5, 3, 9, 5, 11, M.Eficazes))
+        Assert.Equal({"A", "A", "B"}, Svc().GetDadosGraficoTurmas("11").LegendasSeries)
     End Sub
 
     <Fact>
@@ -63,6 +67,11 @@ Public Class EstatisticaAvaliacaoServiceTests
         Dim f = Svc().GetDadosGrafico("11", {"Disciplina PORT"}.ToList)
         Assert.Equal({"Disciplina PORT"}, f.LegendasSeries)
         Assert.Equal({"Não aplicável:33.33", "Eficazes:33.33", "Pouco eficazes:33.33", "Nada eficazes:0"}, Valores(f))
+        ' MAT in a second option group is a legend of its own.
+        Dim outroGrupo = Avaliar(2, 1, 7, 5, 12, M.Eficazes)
+        outroGrupo.Disciplina.IdGrupo = 1
+        Guardar(outroGrupo)
+        Assert.Equal({"Disciplina MAT", "Disciplina MAT"}, Svc().GetDadosGrafico("12").LegendasSeries)
     End Sub
 
     <Fact>

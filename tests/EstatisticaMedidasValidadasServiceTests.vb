@@ -15,12 +15,12 @@ Public Class EstatisticaMedidasValidadasServiceTests
     End Sub
 
     ''' <summary>7.º (7.A, 7.B) and 8.º (no class) in one cycle, 10.º in another, a vocational year;
-    ''' student 5 transferred, 6 with measures not decided, 3 validated with no date, 2 with
-    ''' categories 1+3 and 2 on two dates of one moment, 7 with category 3 in 1P and 1 in 3P.</summary>
+    ''' student 4 attending, 5 transferred, 6 with measures not decided, 3 validated with no date,
+    ''' 2 with categories 1+3 and 2 on two dates of one moment, 7 with category 3 in 1P and 1 in 3P.</summary>
     Public Sub New()
         Ano(7, 3, LevelEnum.Y7) : Ano(8, 3, LevelEnum.Y8) : Ano(10, 5, LevelEnum.Y10) : Ano(110, 6, LevelEnum.PY10)
         AddTurma(1, "A", 7) : AddTurma(2, "B", 7) : AddTurma(3, "A", 10) : AddTurma(4, "P", 110)
-        AddAluno(1, "A", 1, 1) : AddAluno(2, "B", 2, 1) : AddAluno(3, "C", 3, 1) : AddAluno(4, "D", 3, 2)
+        AddAluno(1, "A", 1, 1) : AddAluno(2, "B", 2, 1) : AddAluno(3, "C", 3, 1) : AddAluno(4, "D", 3, 2, RegistrationSituationEnum.Assiduo)
         AddAluno(5, "E", 1, 2, RegistrationSituationEnum.Transferido) : AddAluno(6, "F", 1, 3) : AddAluno(7, "G", 1, 4) : AddAluno(8, "H", 4, 1)
         AddProcesso(1, True, #10/1/2024#, 1)
         AddProcesso(2, True, #2/1/2025#, 1, 3) : AddProcesso(2, True, #2/3/2025#, 2)
@@ -49,27 +49,27 @@ Public Class EstatisticaMedidasValidadasServiceTests
     <Fact>
     Public Sub StudentsWithDecidedMeasuresAreCountedCumulativelyPerMomentAgainstTheWarehouse()
         Dim r = Relatorio()
-        Assert.Equal({"1P|3|4|", "2P|4|3|", "3P|4|3|"}, Linhas(r, "Alunos com medidas por momento"))
-        Assert.Equal({"2P|Alunos com medidas|57.1", "2P|Alunos sem medidas|42.9"}, Pontos(r, "2P (%)"))
+        Assert.Equal({"1P|2|5|", "2P|3|4|", "3P|4|3|"}, Linhas(r, "Alunos com medidas por momento"))
+        Assert.Equal({"2P|Alunos com medidas|42.9", "2P|Alunos sem medidas|57.1"}, Pontos(r, "2P (%)"))
     End Sub
 
     <Fact>
     Public Sub StudentsAreDistributedByCycleYearClassAndHighestCategoryOfLatestMoment()
         Dim r = Relatorio()
-        Assert.Equal({"Pré-escolar|0|0|0", "Ciclo Inicial|0|0|0", "Ciclo Elementar|2|3|3", "Progressão das Aprendizagens|0|0|0", "Ciclo Pleno|1|1|1"}, Linhas(r, "Alunos com medidas por ciclo"))
-        Assert.Equal({"7.º|2|3|3", "8.º|0|0|0", "10.º|1|1|1"}, Linhas(r, "Alunos com medidas por ano"))
-        Assert.Equal({"2P|7.º|75", "2P|8.º|0", "2P|10.º|25"}, Pontos(r, "Alunos com medidas por ano").Where(Function(p) p.StartsWith("2P")))
-        Assert.Equal({"7.A|7.º|50", "7.B|7.º|25", "10.A|10.º|25"}, Pontos(r, "Alunos com medidas por turma (%) - 2P"))
+        Assert.Equal({"Pré-escolar|0|0|0", "Ciclo Inicial|0|0|0", "Ciclo Elementar|2|3|3", "Progressão das Aprendizagens|0|0|0", "Ciclo Pleno|0|0|1"}, Linhas(r, "Alunos com medidas por ciclo"))
+        Assert.Equal({"7.º|2|3|3", "8.º|0|0|0", "10.º|0|0|1"}, Linhas(r, "Alunos com medidas por ano"))
+        Assert.Equal({"2P|7.º|100", "2P|8.º|0", "2P|10.º|0"}, Pontos(r, "Alunos com medidas por ano").Where(Function(p) p.StartsWith("2P")))
+        Assert.Equal({"7.A|7.º|50", "7.B|7.º|25", "10.A|10.º|25"}, Pontos(r, "Alunos com medidas por turma (%) - 3P"))
         Assert.Equal({"Medidas universais|Medidas universais|75", "Medidas seletivas|Medidas seletivas|0", "Medidas adicionais|Medidas adicionais|25"}, Pontos(r, "Alunos por tipo de medida (%) - 3P"))
     End Sub
 
     <Fact>
     Public Sub PassRatesAndGradeStatisticsCompareAllStudentsWithThoseWithMeasures()
         Dim r = Relatorio()
-        Assert.Equal({"% positivas (todos os alunos)|2P|62.5", "% positivas (alunos com medidas)|2P|50"}, Pontos(r, "Percentagem de positivas").Skip(2).Take(2))
+        Assert.Equal({"% positivas (todos os alunos)|2P|62.5", "% positivas (alunos com medidas)|2P|66.7"}, Pontos(r, "Percentagem de positivas").Skip(2).Take(2))
         Dim v = From n In {"básico", "secundário"}, k In {"média", "mínima", "máxima"} Let g = Item(r, $"Ensino {n} - {k} - 2P").Grafico
                 From x In g.Dados.Select(Function(p) p.TotalField).Concat({g.NumericalScaleMax}) Select x
-        Assert.Equal({3.2, 3.33, 5, 1, 2, 5, 5, 4, 5, 11.5, 9, 20, 5, 9, 20, 18, 9, 20}, v)
+        Assert.Equal({3.2, 3.33, 5, 1, 2, 5, 5, 4, 5, 11.5, 0, 20, 5, 0, 20, 18, 0, 20}, v)
     End Sub
 
     <Fact>
@@ -80,7 +80,14 @@ Public Class EstatisticaMedidasValidadasServiceTests
             AddAluno(11 + i, "X", 1, 5 + i) : AddProcesso(11 + i, True, datas(i), If(i = 2, 2, 1))
         Next
         Dim r = Relatorio()
-        Assert.Equal({"1P|4|6|", "2P|6|4|", "3P|7|3|"}, Linhas(r, "Alunos com medidas por momento"))
-        Assert.Equal({50.0, 25, 25}, Item(r, "Alunos por tipo de medida (%) - 1P").Grafico.Dados.Select(Function(p) p.TotalField))
+        Assert.Equal({"1P|3|7|", "2P|5|5|", "3P|7|3|"}, Linhas(r, "Alunos com medidas por momento"))
+        Assert.Equal({33.3, 33.3, 33.3}, Item(r, "Alunos por tipo de medida (%) - 1P").Grafico.Dados.Select(Function(p) p.TotalField))
+    End Sub
+
+    <Fact>
+    Public Sub MomentsOutsideTheClassicPeriodsGiveAReportWithoutMoments()
+        Dim r = New DL54_EstatisticaMedidasValidadasService(AnoLetivo, {Momento(14, 4, #9/15/2024#, #6/20/2025#)}.ToList).GetDadosRelatorio()
+        Assert.Null(r(0).Tabela)
+        Assert.Empty(r.Last.Grafico.Dados)
     End Sub
 End Class
