@@ -60,7 +60,7 @@ Public Class EstatisticaAvaliacaoServiceTests
     End Sub
 
     <Fact>
-    Public Sub SubjectChartGivesOneLegendPerSubjectAndFiltersByName()
+    Public Sub SubjectChartGivesOneLegendPerSubjectAndGroupAndFiltersByName()
         Dim g = Svc().GetDadosGrafico("11")
         Assert.Equal({"Disciplina MAT", "Disciplina PORT"}, g.LegendasSeries)
         Assert.Equal({"Não aplicável:0|33.33", "Eficazes:50|33.33", "Pouco eficazes:25|33.33", "Nada eficazes:25|0"}, Valores(g))
