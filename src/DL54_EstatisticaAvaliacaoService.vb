@@ -83,14 +83,14 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
         Dim tuples As New List(Of Tuple(Of String, String, List(Of String)))
         ' The lookup's indexer gives an empty sequence for an unknown moment, so a moment with no
         ' evaluations returns an empty list rather than failing.
-        For Each grupy In _avalsMomento(momento).GroupBy(Function(x) x.Aluno.Id)
+        For Each grupo In _avalsMomento(momento).GroupBy(Function(x) x.Aluno.Id)
             Dim disciplinas = New List(Of String)
-            For Each avl In grupy.Where(Function(x) x.Avaliacao.EficaciaMedidas.Id = tipoAval.Id)
+            For Each avl In grupo.Where(Function(x) x.Avaliacao.EficaciaMedidas.Id = tipoAval.Id)
                 disciplinas.Add(avl.Disciplina.NomeExtenso)
             Next
 
             If disciplinas.Any() Then
-                Dim aval = grupy.First
+                Dim aval = grupo.First
                 ' The first evaluation of the group supplies the student's process number and
                 ' name. A student appears once per type, with one discipline entry per matching
                 ' evaluation.
@@ -108,11 +108,11 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
         Dim avalsLook As ILookup(Of Integer, DL54_EstatisticaAvaliacao) = _avalsMomento(momento).ToLookup(Function(x) x.Turma.IdTurma)
         If avalsLook Is Nothing OrElse Not avalsLook.Any() Then Return dadosGrafico
 
-        Dim turmas As List(Of DL54_Turma) = (From grupy In avalsLook Select grupy.First.Turma).ToList()
+        Dim turmas As List(Of DL54_Turma) = (From grupo In avalsLook Select grupo.First.Turma).ToList()
         If turmas Is Nothing OrElse Not turmas.Any() Then Return dadosGrafico
 
         Dim legendas As New List(Of String)
-        'inicilizar tipo
+        'inicializar tipo
         Dim series As List(Of Dl54_DadosGraficoSerieValores) = GetSeriesTipos()
         ' Classes are listed by name, and the legends follow that order.
         For Each turma As DL54_Turma In turmas.OrderBy(Function(x) x.Turma)
@@ -145,13 +145,13 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
         ' Takes one evaluation per discipline and group pair, in order of first appearance, to
         ' build the legend.
-        Dim aval2 = (From grupy In avalsLook Select grupy.First).ToList
+        Dim primeiraAvalPorDisciplina = (From grupo In avalsLook Select grupo.First).ToList
 
         Dim legendas As New List(Of String)
-        'inicilizar tipo
+        'inicializar tipo
         Dim series As List(Of Dl54_DadosGraficoSerieValores) = GetSeriesTipos()
 
-        For Each grupoAval In aval2
+        For Each grupoAval In primeiraAvalPorDisciplina
             Dim avals As List(Of DL54_EstatisticaAvaliacao) = avalsLook(grupoAval.Disciplina.ToTupleIdDisciplinaIdGrupo).ToList
 
             If Not avals.Any() Then Continue For
@@ -185,26 +185,22 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
         Dim avalsLook As ILookup(Of Tuple(Of String, Integer), DL54_EstatisticaAvaliacao) =
             _avalsMomento(momento).ToLookup(Function(x) Tuple.Create(x.Disciplina.NomeExtenso.ToLower, x.Turma.IdAno))
 
-        Dim dict = EnsinoBasico.UtilService.HashNomeAnoEscolar(idsNomesAnos.Keys.ToList)
-
         Dim legendas As New List(Of String)
-        'inicilizar tipo
+        'inicializar tipo
         Dim series As List(Of Dl54_DadosGraficoSerieValores) = GetSeriesTipos()
 
         For Each nomeDisc In nomesDisciplinas
-            Dim discFormat = nomeDisc
-
             ' Years follow the enumeration order of the dictionary passed in. Empty combinations
             ' add no legend and no values.
             For Each kvp In idsNomesAnos
                 Dim idAno = kvp.Key
-                Dim avals As List(Of DL54_EstatisticaAvaliacao) = avalsLook(Tuple.Create(discFormat.ToLower, idAno)).ToList
+                Dim avals As List(Of DL54_EstatisticaAvaliacao) = avalsLook(Tuple.Create(nomeDisc.ToLower, idAno)).ToList
 
                 If Not avals.Any() Then Continue For
 
                 FillSeriesTipos(series, avals)
 
-                legendas.Add(String.Format("{0}/{1}", discFormat, kvp.Value))
+                legendas.Add(String.Format("{0}/{1}", nomeDisc, kvp.Value))
             Next
         Next
         'num referente ao alunos da turma
@@ -251,19 +247,19 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
         If avals Is Nothing OrElse Not avals.Any() Then Return 0
 
-        Dim divdendo = avals.Where(condicaoDividendo).Count
+        Dim dividendo = avals.Where(condicaoDividendo).Count
         ' Rounded to two decimals, e.g. 1 of 3 gives 33.33, so the four series of one group need
         ' not add up to exactly 100.
-        Return Math.Round(Percent(divdendo, avals.Count), 2)
+        Return Math.Round(Percent(dividendo, avals.Count), 2)
 
     End Function
 
-    Private Shared Function Percent(divdendo As Double, divisor As Double) As Double
+    Private Shared Function Percent(dividendo As Double, divisor As Double) As Double
 
         ' A zero divisor yields 0 instead of a division by zero.
         If divisor = 0 Then Return 0
 
-        Return (divdendo / divisor) * 100
+        Return (dividendo / divisor) * 100
 
     End Function
 

@@ -68,19 +68,18 @@ Public Class DL54_EstatisticaMedidasValidadasService
             Dim idsAlunos As List(Of Integer) = lst.Select(Function(x) x.IdAluno).Distinct.ToList
 
             Dim alunosComTurma = DL54_Service_PorAplicacao.GetTurmasAlunos(idsAlunos, anoLetivo, True)
-            Dim lk = lst.ToLookup(Function(x) x.IdAluno)
+            Dim medidasPorAluno = lst.ToLookup(Function(x) x.IdAluno)
 
             Dim processoPeloAluno = InovarServices.EnsinoBasico.AlunoService.ProcessoPelosIDsAlunos(idsAlunos)
 
             For Each al In alunosComTurma
                 ' A lookup returns an empty sequence for a missing key. A student with a class but
                 ' no rows therefore gets an empty list instead of an error.
-                Dim listaMedidas = lk(al.Key).ToList
+                Dim listaMedidas = medidasPorAluno(al.Key).ToList
                 alunosProcesso.Add(New AlunoTurmaMedidas With {.TurmaAluno = al.Value, .Medidas = listaMedidas, .Processo = processoPeloAluno.Try(al.Key, 0)})
             Next
 
             For Each momento In _momentos
-                Dim periodo = momento.Momento
                 ' Moments are visited in ascending order. The windows share boundary dates, so if
                 ' a date matches two windows, the later moment's order is the one that stays.
                 For Each aluno In alunosProcesso.SelectMany(Function(x) x.Medidas).Where(Function(z) z.DataValidacao.HasValue AndAlso z.DataValidacao.Value.IsBetween(momento.DataInicio, momento.DataFim))
@@ -147,7 +146,7 @@ Public Class DL54_EstatisticaMedidasValidadasService
     Private Function GetDistribuicoes() As Distribuicoes
         ' Students in these situations are left out of the warehouse totals used as the base for
         ' each moment.
-        Dim sitios = {DW.RegistrationSituationEnum.Transferido, DW.RegistrationSituationEnum.TransferidoSemHorario, DW.RegistrationSituationEnum.Anulado, DW.RegistrationSituationEnum.RetidoPorExclusaoPorFaltas}
+        Dim situacoesExcluidas = {DW.RegistrationSituationEnum.Transferido, DW.RegistrationSituationEnum.TransferidoSemHorario, DW.RegistrationSituationEnum.Anulado, DW.RegistrationSituationEnum.RetidoPorExclusaoPorFaltas}
 
         Dim resultado As New Distribuicoes
         resultado.Ciclo = GetDistribuicaoCiclo()
@@ -155,20 +154,20 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
         For Each momento In _momentos
             Dim periodo = momento.Momento
-            Dim ih = momento.Ordem
+            Dim ordem = momento.Ordem
 
             ' The count is cumulative. A student counts in moment k if any of their measures has
             ' order k or lower, including 0. So the total never drops from one moment to the next.
-            Dim alunosComMedidasNoMomento = _dados.Where(Function(x) x.Medidas.Any(Function(z) z.MomentoAvaliacao <= ih)).ToList
+            Dim alunosComMedidasNoMomento = _dados.Where(Function(x) x.Medidas.Any(Function(z) z.MomentoAvaliacao <= ordem)).ToList
             Dim totComMedidasMomento As Integer = CountAlunosDistinct(alunosComMedidasNoMomento)
 
             'Alunos do momento segundo o wh
-            Dim alunosMomentoDW = _dw.Students.Where(Function(x) Not sitios.Contains(x.Matricula.Situation)).ToList
+            Dim alunosMomentoDW = _dw.Students.Where(Function(x) Not situacoesExcluidas.Contains(x.Matricula.Situation)).ToList
             Dim totalAlunosMomentoDW As Integer = alunosMomentoDW.CountDistinct
 
             resultado.Momento.Add(GetDistribuicaoMomento(momento.Momento, totComMedidasMomento, totalAlunosMomentoDW))
             resultado.AnoTurma(periodo) = GetDistribuicaoAnosTurmas(alunosComMedidasNoMomento, totComMedidasMomento)
-            resultado.TipoMedidas(periodo) = GetDistribuicaoTipoMedidas(alunosComMedidasNoMomento, totComMedidasMomento, ih)
+            resultado.TipoMedidas(periodo) = GetDistribuicaoTipoMedidas(alunosComMedidasNoMomento, totComMedidasMomento, ordem)
 
             GetDistribuicoesAvaliacoesDW(resultado, momento, alunosMomentoDW)
 
@@ -222,42 +221,42 @@ Public Class DL54_EstatisticaMedidasValidadasService
     ''' </summary>
     Private Function GetDistribuicoesAvaliacoesDW(dist As Distribuicoes, m As MomentoComDW, alunos As List(Of DW.Entities.Student)) As Distribuicoes
         Dim momento = m.Momento
-        Dim ih = m.Ordem
-        Dim mdw = m.MomentoDW
+        Dim ordem = m.Ordem
+        Dim momentoDW = m.MomentoDW
 
         Dim basico = DW.LevelEnum.GetLevelsBetween(DW.LevelEnum.Y4, DW.LevelEnum.Y9)
         Dim secundario = DW.LevelEnum.AnosSecundario.Concat(DW.LevelEnum.AnosProfissional)
         ' Process ids are compared as strings with the warehouse student's Number, so the two must
         ' use the same identifier.
-        Dim cohortIds2 = _dados.Where(Function(x) x.Medidas.Any(Function(z) z.MomentoAvaliacao <= ih)).Select(Function(x) x.Processo.ToString).Distinct.ToList()
+        Dim processosComMedidas = _dados.Where(Function(x) x.Medidas.Any(Function(z) z.MomentoAvaliacao <= ordem)).Select(Function(x) x.Processo.ToString).Distinct.ToList()
 
         Dim intervaloPositivas = New DadosT With {.Descricao = momento.DesignacaoCurta}
         Dim intervaloBasico As Tuple(Of DadosT, DadosT, DadosT) = Nothing
         Dim intervaloSecundario As Tuple(Of DadosT, DadosT, DadosT) = Nothing
 
         'percentagem positivas e notas
-        Dim dic As New Dictionary(Of String, List(Of DW.Entities.Student))
-        dic("Todos os alunos") = alunos
-        dic("Alunos com medidas") = alunos.Where(Function(x) cohortIds2.Contains(x.Number)).ToList
+        Dim alunosPorGrupo As New Dictionary(Of String, List(Of DW.Entities.Student))
+        alunosPorGrupo("Todos os alunos") = alunos
+        alunosPorGrupo("Alunos com medidas") = alunos.Where(Function(x) processosComMedidas.Contains(x.Number)).ToList
 
-        For Each kvp In dic
+        For Each kvp In alunosPorGrupo
 
             ' Professional courses are left out of the pass percentage, but they are still
             ' included in the secondary averages, minima and maxima, through the secundario list.
             Dim alunosNesseGrupo As List(Of DW.Entities.Student) = kvp.Value.FindAll(Function(x) Not DW.LevelEnum.AnosProfissional.Contains(x.Matricula.Level))
 
             'positivas
-            intervaloPositivas.Valores.Add(New HelperValores() With {.Descricao = "% positivas (" & kvp.Key.ToLower & ")", .Percentagem = alunosNesseGrupo.PercentagemNotasPositivas(mdw)})
+            intervaloPositivas.Valores.Add(New HelperValores() With {.Descricao = "% positivas (" & kvp.Key.ToLower & ")", .Percentagem = alunosNesseGrupo.PercentagemNotasPositivas(momentoDW)})
 
             'basico
             Dim alunosBasico As List(Of DW.Entities.Student) = kvp.Value.FindAll(Function(x) basico.Contains(x.Matricula.Level))
             ' The tuple is passed ByRef and created on the first group. Each later group appends
             ' one more value, so every DadosT ends up with one value per dictionary entry.
-            FillMediaMinMax(intervaloBasico, alunosBasico, mdw, kvp.Key)
+            FillMediaMinMax(intervaloBasico, alunosBasico, momentoDW, kvp.Key)
 
             'secundário
             Dim alunosSecundario As List(Of DW.Entities.Student) = kvp.Value.FindAll(Function(x) secundario.Contains(x.Matricula.Level))
-            FillMediaMinMax(intervaloSecundario, alunosSecundario, mdw, kvp.Key)
+            FillMediaMinMax(intervaloSecundario, alunosSecundario, momentoDW, kvp.Key)
         Next
 
         dist.Positivas.Add(intervaloPositivas)
@@ -379,16 +378,16 @@ Public Class DL54_EstatisticaMedidasValidadasService
             Dim anoID = ano.PK_NomeAnoEscolar
 
             Dim alunosNoAno = source.Where(Function(x) x.TurmaAluno.DadosTurma.IdAno = anoID)
-            Dim ar = New DadosT With {.Id = ano.PK_NomeAnoEscolar, .Descricao = FormataNomeAno(ano)}
+            Dim dadosAno = New DadosT With {.Id = ano.PK_NomeAnoEscolar, .Descricao = FormataNomeAno(ano)}
             ' A student in several classes of the same year is counted in each of those classes.
             ' Percentages use the number of students with measures in that moment.
-            For Each kvp In alunosNoAno.GroupBy(Function(x) x.TurmaAluno.DadosTurma.IdTurma)
-                Dim turma = kvp.First.TurmaAluno.DadosTurma
-                Dim totInt As Integer = CountAlunosDistinct(kvp)
-                ar.Valores.Add(New HelperValores() With {.Descricao = turma.NomeTurmaComAno, .DescricaoGrafico = "", .Total = totInt, .Percentagem = Percent(totInt, total)})
+            For Each alunosDaTurma In alunosNoAno.GroupBy(Function(x) x.TurmaAluno.DadosTurma.IdTurma)
+                Dim turma = alunosDaTurma.First.TurmaAluno.DadosTurma
+                Dim totInt As Integer = CountAlunosDistinct(alunosDaTurma)
+                dadosAno.Valores.Add(New HelperValores() With {.Descricao = turma.NomeTurmaComAno, .DescricaoGrafico = "", .Total = totInt, .Percentagem = Percent(totInt, total)})
             Next
             ' Years with no class containing students with measures are omitted.
-            If ar.Valores.Any Then resultado.Add(ar)
+            If dadosAno.Valores.Any Then resultado.Add(dadosAno)
 
         Next
 
@@ -396,7 +395,7 @@ Public Class DL54_EstatisticaMedidasValidadasService
     End Function
 
     Private Function GetDistribuicaoTipoMedidas(source As List(Of AlunoTurmaMedidas), total As Integer, ordemMomento As Integer) As List(Of DadosT)
-        Dim dic As New Dictionary(Of Integer, Integer)
+        Dim totaisPorCategoria As New Dictionary(Of Integer, Integer)
 
         For Each aluno In source
 
@@ -405,14 +404,14 @@ Public Class DL54_EstatisticaMedidasValidadasService
             ' once. Example: category 3 in moment 1 and category 1 in moment 2 gives category 1 at
             ' moment 2.
             For index As Integer = ordemMomento To 0 Step -1
-                Dim iic = index
+                Dim ordem = index
 
-                Dim medidasAbaixoMomento = aluno.Medidas.FindAll(Function(x) x.MomentoAvaliacao = iic)
-                If medidasAbaixoMomento.Any Then
-                    Dim maxCategoria = medidasAbaixoMomento.Max(Function(m) m.IdCategoria)
-                    If Not dic.ContainsKey(maxCategoria) Then dic(maxCategoria) = 0
+                Dim medidasNoMomento = aluno.Medidas.FindAll(Function(x) x.MomentoAvaliacao = ordem)
+                If medidasNoMomento.Any Then
+                    Dim maxCategoria = medidasNoMomento.Max(Function(m) m.IdCategoria)
+                    If Not totaisPorCategoria.ContainsKey(maxCategoria) Then totaisPorCategoria(maxCategoria) = 0
 
-                    dic(maxCategoria) += 1
+                    totaisPorCategoria(maxCategoria) += 1
 
                     Exit For
                 End If
@@ -425,12 +424,12 @@ Public Class DL54_EstatisticaMedidasValidadasService
         ' Every category is listed, with 0 when no student has it.
         For Each cat In DL54_Medida_Categoria.GetAll
             Dim id = cat.Id
-            Dim totCategoria As Integer = dic.Try(id, 0)
+            Dim totCategoria As Integer = totaisPorCategoria.Try(id, 0)
 
-            Dim ar = New DadosT With {.Id = id, .Descricao = cat.Descricao}
-            ar.Valores.Add(New HelperValores() With {.Descricao = cat.Descricao, .Total = totCategoria, .Percentagem = Percent(totCategoria, total)})
+            Dim dadosCategoria = New DadosT With {.Id = id, .Descricao = cat.Descricao}
+            dadosCategoria.Valores.Add(New HelperValores() With {.Descricao = cat.Descricao, .Total = totCategoria, .Percentagem = Percent(totCategoria, total)})
 
-            resultado.Add(ar)
+            resultado.Add(dadosCategoria)
         Next
 
         Return resultado
@@ -447,8 +446,8 @@ Public Class DL54_EstatisticaMedidasValidadasService
     ''' </summary>
     Private Sub SetDadosGraficoPorMomento(res As List(Of DadosT))
         'fazer percentagens grafico por momento (sum dos momentos dá 100)
-        Dim groupby = res.SelectMany(Function(x) x.Valores).GroupBy(Function(x) x.Descricao)
-        For Each grp In groupby
+        Dim valoresPorMomento = res.SelectMany(Function(x) x.Valores).GroupBy(Function(x) x.Descricao)
+        For Each grp In valoresPorMomento
             Dim total = grp.Sum(Function(x) x.Total)
             For Each val As HelperValores In grp
                 val.Percentagem = Percent(val.Total, total)
@@ -460,9 +459,9 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
         Dim report As New Relatorios.Alunos.EB209j.Dados
 
-        Dim aa = GetDadosReport(dados, descricaoItemAsSerie)
-        report.Tabela = BuildTabela(titulo, col1HeaderText, dados.FirstOrDefault, aa.Item1)
-        report.Grafico = BuildGrafico(tituloGrafico, tipoGrafico, aa.Item2, graficoHeight, numericScaleMax, numericScaleStep)
+        Dim dadosReport = GetDadosReport(dados, descricaoItemAsSerie)
+        report.Tabela = BuildTabela(titulo, col1HeaderText, dados.FirstOrDefault, dadosReport.Item1)
+        report.Grafico = BuildGrafico(tituloGrafico, tipoGrafico, dadosReport.Item2, graficoHeight, numericScaleMax, numericScaleStep)
 
         Return report
 
@@ -472,12 +471,12 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
         Dim report As New Relatorios.Alunos.EB209j.Dados
 
-        Dim aa = GetDadosReport(dados, True)
-        report.Tabela = BuildTabela(titulo, col1HeaderText, dados.FirstOrDefault, aa.Item1)
+        Dim dadosReport = GetDadosReport(dados, True)
+        report.Tabela = BuildTabela(titulo, col1HeaderText, dados.FirstOrDefault, dadosReport.Item1)
 
         Dim grafs As New List(Of Subreport_Grafico.Grafico)
         ' One chart is built per series, that is, per source row.
-        For Each grpbyMomento In aa.Item2.GroupBy(Function(x) x.SerieName)
+        For Each grpbyMomento In dadosReport.Item2.GroupBy(Function(x) x.SerieName)
             grafs.Add(BuildGrafico(grpbyMomento.Key & " (%)", tipoGrafico, grpbyMomento.ToList, Nothing))
         Next
 
@@ -485,21 +484,21 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
     End Function
 
-    Private Function ToReportCharts(titulo As String, tipoGrafico As Subreport_Grafico.ETipoGrafico, dados As Dictionary(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo, List(Of DadosT)), heigth? As Double, Optional numericScaleMax As Double = 100.0) As List(Of Subreport_Grafico.Grafico)
+    Private Function ToReportCharts(titulo As String, tipoGrafico As Subreport_Grafico.ETipoGrafico, dados As Dictionary(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo, List(Of DadosT)), height? As Double, Optional numericScaleMax As Double = 100.0) As List(Of Subreport_Grafico.Grafico)
 
         Dim result As New List(Of Subreport_Grafico.Grafico)
         For Each kvp In dados
-            result.Add(ToReportChart(titulo & kvp.Key.DesignacaoCurta, tipoGrafico, kvp.Value, heigth, numericScaleMax).Grafico)
+            result.Add(ToReportChart(titulo & kvp.Key.DesignacaoCurta, tipoGrafico, kvp.Value, height, numericScaleMax).Grafico)
         Next
 
         Return result
     End Function
 
-    Private Function ToReportChart(titulo As String, tipoGrafico As Subreport_Grafico.ETipoGrafico, dados As List(Of DadosT), heigth? As Double, Optional numericScaleMax As Double = 100.0) As Relatorios.Alunos.EB209j.Dados
+    Private Function ToReportChart(titulo As String, tipoGrafico As Subreport_Grafico.ETipoGrafico, dados As List(Of DadosT), height? As Double, Optional numericScaleMax As Double = 100.0) As Relatorios.Alunos.EB209j.Dados
 
         Dim report As New Relatorios.Alunos.EB209j.Dados
-        Dim aa = GetDadosReport(dados, False)
-        report.Grafico = BuildGrafico(titulo, tipoGrafico, aa.Item2, heigth, numericScaleMax, Nothing)
+        Dim dadosReport = GetDadosReport(dados, False)
+        report.Grafico = BuildGrafico(titulo, tipoGrafico, dadosReport.Item2, height, numericScaleMax, Nothing)
 
         Return report
 
@@ -513,14 +512,13 @@ Public Class DL54_EstatisticaMedidasValidadasService
         Dim pontosGrafico As New List(Of Subreport_Grafico.Grafico.DadosGrafico)
 
         For Each d In dados
-            Dim dd = d
             'tabela
-            Dim lin = New Subreport_TabelaGrafico.Tabela.Linha With {.ValorCol1 = dd.Descricao}
+            Dim lin = New Subreport_TabelaGrafico.Tabela.Linha With {.ValorCol1 = d.Descricao}
             ' The table shows only the Total of the first three values. The chart below uses every
             ' value.
-            lin.ValorCol2 = GetCellValueByIndex(dd.Valores, 0)
-            lin.ValorCol3 = GetCellValueByIndex(dd.Valores, 1)
-            lin.ValorCol4 = GetCellValueByIndex(dd.Valores, 2)
+            lin.ValorCol2 = GetCellValueByIndex(d.Valores, 0)
+            lin.ValorCol3 = GetCellValueByIndex(d.Valores, 1)
+            lin.ValorCol4 = GetCellValueByIndex(d.Valores, 2)
             linhas.Add(lin)
 
             'grafico
@@ -528,9 +526,9 @@ Public Class DL54_EstatisticaMedidasValidadasService
             ' When true, each row becomes a series with one point per value. Otherwise each value
             ' label becomes a series and the row becomes the field.
             If descricaoItemAsSerie Then
-                pts = dd.Valores.Select(Function(z) New Subreport_Grafico.Grafico.DadosGrafico() With {.SerieName = dd.Descricao, .FieldName = z.GetDescricaoParaGrafico, .TotalField = z.Percentagem}).ToList
+                pts = d.Valores.Select(Function(z) New Subreport_Grafico.Grafico.DadosGrafico() With {.SerieName = d.Descricao, .FieldName = z.GetDescricaoParaGrafico, .TotalField = z.Percentagem}).ToList
             Else
-                pts = dd.Valores.Select(Function(z) New Subreport_Grafico.Grafico.DadosGrafico() With {.SerieName = z.GetDescricaoParaGrafico, .FieldName = dd.Descricao, .TotalField = z.Percentagem}).ToList
+                pts = d.Valores.Select(Function(z) New Subreport_Grafico.Grafico.DadosGrafico() With {.SerieName = z.GetDescricaoParaGrafico, .FieldName = d.Descricao, .TotalField = z.Percentagem}).ToList
             End If
 
             pontosGrafico.AddRange(pts)
@@ -578,7 +576,7 @@ Public Class DL54_EstatisticaMedidasValidadasService
         Return tabela
     End Function
 
-    Private Function BuildGrafico(titulo As String, tipo As Subreport_Grafico.ETipoGrafico, dados As List(Of Subreport_Grafico.Grafico.DadosGrafico), heigth As Double?, Optional numericScaleMax As Double = 100.0, Optional numericScaleStep As Double? = Nothing) As Subreport_Grafico.Grafico
+    Private Function BuildGrafico(titulo As String, tipo As Subreport_Grafico.ETipoGrafico, dados As List(Of Subreport_Grafico.Grafico.DadosGrafico), height As Double?, Optional numericScaleMax As Double = 100.0, Optional numericScaleStep As Double? = Nothing) As Subreport_Grafico.Grafico
 
         Dim grafico As New Subreport_Grafico.Grafico() With {
                 .Dados = dados,
@@ -587,8 +585,8 @@ Public Class DL54_EstatisticaMedidasValidadasService
                 .PosicaoLegenda = CType(10, GraphItemPosition)
                 }
 
-        If heigth IsNot Nothing Then
-            grafico.Height = New Unit(heigth.Value)
+        If height IsNot Nothing Then
+            grafico.Height = New Unit(height.Value)
         End If
 
         grafico.NumericalScaleMax = numericScaleMax
@@ -605,11 +603,11 @@ Public Class DL54_EstatisticaMedidasValidadasService
 
 #Region "Estaticas auxiliares"
 
-    Private Shared Function Percent(divdendo As Double, divisor As Double) As Double
+    Private Shared Function Percent(dividendo As Double, divisor As Double) As Double
         If divisor = 0 Then Return 0
         ' The result is rounded to one decimal, with halves rounded away from zero. Example: 1 of
         ' 3 gives 33.3 and 2 of 3 gives 66.7. A zero divisor gives 0 instead of a division error.
-        Return Math.Round(divdendo / divisor * 100, 1, MidpointRounding.AwayFromZero)
+        Return Math.Round(dividendo / divisor * 100, 1, MidpointRounding.AwayFromZero)
     End Function
 
     Private Function GetValoresDosAnos(momentos As List(Of MomentoComDW), idsAnos As List(Of Integer), Optional descricaoPrefix As String = "Nº de alunos ", Optional descricaoGraficoPrefix As String = "") As List(Of HelperValores)
@@ -675,18 +673,17 @@ Public Class DL54_EstatisticaMedidasValidadasService
     End Function
 
     Private Shared Function GetNiveisEAnos() As Dictionary(Of NivelEnsino, List(Of DALDTOs.DTONomeAnoEscolar))
-        Dim dc As New Dictionary(Of NivelEnsino, List(Of DALDTOs.DTONomeAnoEscolar))
+        Dim anosPorNivel As New Dictionary(Of NivelEnsino, List(Of DALDTOs.DTONomeAnoEscolar))
 
         ' Profissional is listed but never added, so only the other five levels appear in the
         ' distributions.
         For Each nivel In {NivelEnsino.PreEscolar, NivelEnsino.CicloInicial, NivelEnsino.CicloElementar, NivelEnsino.ProgressaoAprendizagens, NivelEnsino.CicloPleno, NivelEnsino.Profissional}
             If nivel <> NivelEnsino.Profissional Then
-                Dim anos = (New EnsinoBasico.CurriculosServiceNovoLayout).DaListaAnosNivelEnsino(nivel, 0)
-                dc(nivel) = anos
+                anosPorNivel(nivel) = (New EnsinoBasico.CurriculosServiceNovoLayout).DaListaAnosNivelEnsino(nivel, 0)
             End If
         Next
 
-        Return dc
+        Return anosPorNivel
 
     End Function
 
