@@ -24,8 +24,7 @@ Public Class DL54_AvaliacaoAlunoDisciplina
         ' Moments are matched as text, so "1" and "01" count as different moments.
         Dim sIdMomento As String = idMomento.ToString()
 
-        Dim avalCalculada As New DL54_AvaliacaoMedidasMomento() With {.MomentoAvaliacao = sIdMomento}
-        Dim aval As DL54_AvaliacaoMedidasMomento = avalCalculada
+        Dim aval As New DL54_AvaliacaoMedidasMomento() With {.MomentoAvaliacao = sIdMomento}
         Dim avalSalva = Avaliacoes.Find(Function(x) x.MomentoAvaliacao = sIdMomento)
         If avalSalva IsNot Nothing Then
             aval.EficaciaMedidas = avalSalva.EficaciaMedidas

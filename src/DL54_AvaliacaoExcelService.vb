@@ -13,13 +13,13 @@ Public Class DL54_AvaliacaoExcelService
 
     Public Shared Function GetZip(turmas As List(Of DTOTurmas), anoLetivo As Integer, momentos As List(Of OrganizacaoPeriodo), numProcesso As Boolean, comObservacoes As Boolean) As Byte()
         Dim ficheiros = New Dictionary(Of String, Byte())
-        Dim k As Byte()
+        Dim excel As Byte()
 
         For Each turma In turmas
-            k = GetExcel(turma.AppItem_, turma.PK_Turma, anoLetivo, turma.NomeTurmaComNomeAnoEscolar, momentos, numProcesso, comObservacoes)
+            excel = GetExcel(turma.AppItem_, turma.PK_Turma, anoLetivo, turma.NomeTurmaComNomeAnoEscolar, momentos, numProcesso, comObservacoes)
             ' The entry name is the class name without invalid file-name characters or spaces. Two
             ' classes that reduce to the same name make Dictionary.Add throw.
-            ficheiros.Add(turma.NomeTurmaComNomeAnoEscolar.ReplaceInvalidFileNameChars("").Replace(" ", "") + ".xlsx", k)
+            ficheiros.Add(turma.NomeTurmaComNomeAnoEscolar.ReplaceInvalidFileNameChars("").Replace(" ", "") + ".xlsx", excel)
         Next
 
         Return Zip.CompressBytes(ficheiros)
@@ -159,19 +159,19 @@ Public Class DL54_AvaliacaoExcelService
     End Sub
 
     Private Shared Function GetCell_Header(valor As String, colSpan As Integer) As PretyXLS2007.Cell
-        Return GetCell(valor, 22, colSpan, HorizontalAlignment.CENTER, False)
+        Return GetCell(valor, IndexedColors.Grey25Percent.Index, colSpan, HorizontalAlignment.CENTER, False)
     End Function
     Private Shared Function GetCell_SubHeader(valor As String) As PretyXLS2007.Cell
-        Return GetCell(valor, 64, 1, HorizontalAlignment.CENTER, False)
+        Return GetCell(valor, IndexedColors.Automatic.Index, 1, HorizontalAlignment.CENTER, False)
     End Function
     Private Shared Function GetCell(valor As String) As PretyXLS2007.Cell
-        Return GetCell(valor, 64)
+        Return GetCell(valor, IndexedColors.Automatic.Index)
     End Function
     Private Shared Function GetCell_LeftAligned(valor As String, colSpan As Integer) As PretyXLS2007.Cell
-        Return GetCell(valor, 64, colSpan, HorizontalAlignment.LEFT)
+        Return GetCell(valor, IndexedColors.Automatic.Index, colSpan, HorizontalAlignment.LEFT)
     End Function
     Private Shared Function GetCell_LeftAligned(valor As String) As PretyXLS2007.Cell
-        Return GetCell(valor, 64, 1, HorizontalAlignment.LEFT)
+        Return GetCell(valor, IndexedColors.Automatic.Index, 1, HorizontalAlignment.LEFT)
     End Function
     Private Shared Function GetCell(valor As String, colorIndex As Short) As PretyXLS2007.Cell
         Return GetCell(valor, colorIndex, 1, HorizontalAlignment.CENTER)

@@ -5,7 +5,7 @@ Public Class DL54_AvaliacaoMedidasMomento
     Public Property IsCalculada As Boolean
     Public Property Obs As String
 
-    Public Shared ReadOnly NotasQualitativas As List(Of String) = New String() {"I", "S", "B", "MB"}.toList()
+    Public Shared ReadOnly NotasQualitativas As List(Of String) = New String() {"I", "S", "B", "MB"}.ToList()
 
     ''' <summary>
     ''' Two numbers are compared as numbers; otherwise both must be qualitative grades. Mixed or

@@ -92,7 +92,6 @@ Public Class DL54_AvaliacaoMedidasService
 
     End Function
 
-    '#use XXI-613
     Private Shared Function GetAlunosRegularSemestres(anoLetivo As Integer, idTurma As Integer, idsOfertaTurno As List(Of Integer),
         discip As DL54_Disciplina, idMatrizCurricular As Integer, momentos As List(Of OrganizacaoPeriodo), momentoAtual As OrganizacaoPeriodo) _
     As List(Of DL54_AvaliacaoAlunoDisciplina)
@@ -280,9 +279,6 @@ Public Class DL54_AvaliacaoMedidasService
 
         Dim descritByAlunoIDAndMomentoID = avalsDescrit.ToLookup(Function(x) x.Aluno + "#" + x.Momento)
 
-        Dim idsTurmas = avalsQualit.Select(Function(x) x.Turma).Distinct.Select(Function(x) EnsinoBasico.UtilService.CInteger(x)).ToList
-        Dim dctTurmas = TurmaRegularService.GetNomesTurmas(app, idsTurmas)
-
         For Each ad In avals
 
             ' Every row shares the single DL54_Disciplina built above. Changing it through one row
@@ -331,7 +327,7 @@ Public Class DL54_AvaliacaoMedidasService
                                                                           Function(x) x.Aluno.Nome,
                                                                           Function(x) x.Aluno.NumeroOrdem,
                                                                           Function(x) x.Aluno.Processo,
-                                                                          app, 1)
+                                                                          app, AppNivel.ProfessorTurma)
 
         Return sorted.ToList
 
@@ -431,11 +427,10 @@ Public Class DL54_AvaliacaoMedidasService
                                                      excluirDisciplinasTecnologicas As Boolean) As List(Of InstrumentosDeAvaliacao.OfertasDaTurma)
 
         ' Only the other branch uses excluirDisciplinasTecnologicas.
-        If app = CType(1, AppItem) Then
-            Return InstrumentosDeAvaliacao.DaDisciplinasDaTurmas(idTurma, CType(1, AppItem))
+        If app = AppItem.Regular Then
+            Return InstrumentosDeAvaliacao.DaDisciplinasDaTurmas(idTurma, AppItem.Regular)
         Else
-            Dim discips = InstrumentosDeAvaliacao.DaDisciplinasDaTurmasAlunos(idTurma, excluirDisciplinasTecnologicas)
-            Return discips
+            Return InstrumentosDeAvaliacao.DaDisciplinasDaTurmasAlunos(idTurma, excluirDisciplinasTecnologicas)
         End If
 
     End Function
@@ -587,8 +582,7 @@ Public Class DL54_AvaliacaoMedidasService
 
         If Not alunosT.Any Then Return toReturn
 
-        '#use XXI-837
-        '-- obter todos os alunos com todas as decsoes tomadas
+        '-- obter todos os alunos com todas as decisões tomadas
         Dim idsAlunosComMedidasDecididas = DL54_Service.GetIdsAlunosComMedidasDecididas(anoLetivo,
                                                                                         alunosT.Select(Function(x) x.IdAluno).Distinct.ToList)
         '-- excluir os alunos que tenham medidas pendentes
@@ -602,13 +596,13 @@ Public Class DL54_AvaliacaoMedidasService
 
         ' This is keyed by the student id as stored in the evaluation. It has to match
         ' IdAluno.ToString.
-        Dim avalsByDisciplina = avalsAll.ToLookup(Function(x) x.Aluno)
+        Dim avalsByAluno = avalsAll.ToLookup(Function(x) x.Aluno)
 
         Dim avalsDescritAll = api.GetAvaliacoesDescritivasTurmaActividades(idTurma, {TiposDeAvaliacaoAPI.DL54_EficaciaMedidasObs.ToString})
         ' The key includes the raw subject JSON, so an observation matches only when its JSON text
         ' is identical to the evaluation's. Records saved by SaveAvaliacoesMedidas use the same
         ' ToJson output for both, so they match.
-        Dim avalsDescritByDisciplina = avalsDescritAll.ToLookup(Function(x) BuildKeyAvalDescritiva(x))
+        Dim avalsDescritByKey = avalsDescritAll.ToLookup(Function(x) BuildKeyAvalDescritiva(x))
 
         Dim av As DL54_AvaliacaoAluno
 
@@ -624,7 +618,7 @@ Public Class DL54_AvaliacaoMedidasService
             toReturn.Add(av)
 
             '-- Avals da turma
-            Dim alunoAvals As List(Of Avaliacao) = avalsByDisciplina(alunoDTO.IdAluno.ToString).ToList
+            Dim alunoAvals As List(Of Avaliacao) = avalsByAluno(alunoDTO.IdAluno.ToString).ToList
             If Not alunoAvals.Any Then Continue For
 
             ' Groups are formed on the raw JSON string. Two strings for the same subject that
@@ -648,7 +642,7 @@ Public Class DL54_AvaliacaoMedidasService
                     }
 
                     ' If several observations share the key, the first one returned is used.
-                    Dim avDesc = avalsDescritByDisciplina(
+                    Dim avDesc = avalsDescritByKey(
                     BuildKeyAvalDescritiva(avA.Aluno, avA.Disciplina, avA.Momento)) _
                         .FirstOrDefault
 

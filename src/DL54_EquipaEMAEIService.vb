@@ -43,7 +43,7 @@ Public Class DL54_EquipaEMAEIService
         For Each item In InovarServices.InovarMembership.GetAllUsers()
             Dim user = DirectCast(item, MembershipUser)
 
-            ' Entries that are not MembershipUser instances become Nothing here and are skipped.
+            ' Entries that are Nothing are skipped.
             If user Is Nothing Then
                 Continue For
             End If
@@ -101,22 +101,17 @@ Public Class DL54_EquipaEMAEIService
     End Function
 
     Public Shared Function IsCoordenadorEMAEI_Atual(idUtilizador As Integer) As Boolean
-        Dim today = Now.Date
-
-        Return IsCoordenadorEMAEI(idUtilizador, today)
+        Return IsCoordenadorEMAEI(idUtilizador, Now.Date)
     End Function
     Public Shared Function IsCoordenadorEMAEI(idUtilizador As Integer, data As DateTime) As Boolean
         Return IsEquipaEMAEI(idUtilizador, data, True)
     End Function
     Public Shared Function IsEquipaEMAEI_Atual(idUtilizador As Integer) As Boolean
-        Dim today = Now.Date
-
-        Return IsEquipaEMAEI(idUtilizador, today)
+        Return IsEquipaEMAEI(idUtilizador, Now.Date)
     End Function
     Public Shared Function IsEquipaEMAEI(idUtilizador As Integer, data As DateTime) As Boolean
         ' Nothing means the coordinator flag is ignored when matching.
-        Dim coordenador As Boolean? = Nothing
-        Return IsEquipaEMAEI(idUtilizador, data, coordenador)
+        Return IsEquipaEMAEI(idUtilizador, data, Nothing)
     End Function
     Public Shared Function IsEquipaEMAEI(idUtilizador As Integer, data As DateTime, coordenador As Boolean?) As Boolean
         ' The time part is dropped, so a row whose Termo is this day still matches.
@@ -161,8 +156,7 @@ Public Class DL54_EquipaEMAEIService
         Dim forSave = New IdentOrmModel.DL54_EquipaEMAEI(toSave.Id, toSave.IDUtilizador, toSave.Inicio, toSave.Termo, toSave.IsCoordenador)
         ' The log is written before the save, so it is recorded even if the save fails.
         DL54_ConfigLogService.EMAEI_Gravacao(toSave, anoLetivo, user, ip)
-        Dim xUserAndIp = InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip, 250)
-        IdentDataConnection.Save(forSave, xUserAndIp)
+        IdentDataConnection.Save(forSave, DL54_Service.BuildUserAndIp(user, ip))
         ' The stored Id is copied back so the caller's object reflects the saved row.
         toSave.Id = forSave.Id
     End Sub

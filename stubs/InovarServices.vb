@@ -200,10 +200,6 @@ Namespace InovarServices.EnsinoBasico
             Dim s = String.Format("{0} ({1})", user, ip)
             Return If(s.Length > tamanhoMaximo, s.Substring(0, tamanhoMaximo), s)
         End Function
-
-        Public Function HashNomeAnoEscolar(idsAnos As List(Of Integer)) As Dictionary(Of Integer, String)
-            Return EscolaStore.AnosEscolares.Where(Function(a) idsAnos.Contains(a.Id)).ToDictionary(Function(a) a.Id, Function(a) a.Designacao)
-        End Function
     End Module
 
     Public Class TurmaServiceNovoLayout
@@ -212,8 +208,7 @@ Namespace InovarServices.EnsinoBasico
             For Each m In EscolaStore.MatriculasDaTurma(idTurma)
                 Dim dto As New DALDTOs.DTOAlunoPropostaAvaliacao
                 dto.Preencher(m)
-                Dim mat = m
-                Dim proposta = Function(p As Integer) EscolaStore.Propostas.Where(Function(x) x.IdMatricula = mat.Id AndAlso x.IdDisciplina = idDisciplina AndAlso
+                Dim proposta = Function(p As Integer) EscolaStore.Propostas.Where(Function(x) x.IdMatricula = m.Id AndAlso x.IdDisciplina = idDisciplina AndAlso
                                                                                        x.Momento.PeriodoClassico = p).Select(Function(x) x.Nota).FirstOrDefault()
                 dto.NotaProposta1Periodo = proposta(1)
                 dto.NotaProposta2Periodo = proposta(2)
@@ -362,8 +357,7 @@ Namespace InovarServices.Semestres
             For Each m In EscolaStore.MatriculasDaTurma(idTurma)
                 Dim dto As New DTOAlunoPropostaAvaliacao
                 dto.Preencher(m)
-                Dim mat = m
-                dto.Avaliacoes = EscolaStore.Propostas.Where(Function(p) p.IdMatricula = mat.Id AndAlso idsDisciplinas.Contains(p.IdDisciplina) AndAlso idsMomentos.Contains(p.Momento.Id)).
+                dto.Avaliacoes = EscolaStore.Propostas.Where(Function(p) p.IdMatricula = m.Id AndAlso idsDisciplinas.Contains(p.IdDisciplina) AndAlso idsMomentos.Contains(p.Momento.Id)).
                     Select(Function(p) New DTOPropostaMomento With {.Periodo = p.Momento, .NotaProposta = p.Nota}).ToList()
                 result.Add(dto)
             Next
