@@ -71,12 +71,10 @@ Namespace DW
                 If turma Is Nothing OrElse turma.AnoLetivo <> _anoLetivo Then Continue For
                 Dim ano = EscolaStore.AnosEscolares.Find(Function(a) a.Id = turma.IdAno)
                 If ano Is Nothing OrElse Not _levels.Contains(ano.Level) Then Continue For
-
-                Dim mat = m
                 Dim st As New Entities.Student With {.Number = EscolaStore.AlunoDe(m).Processo.ToString()}
                 st.Matricula.Level = ano.Level
                 st.Matricula.Situation = CType(m.IdSituacao, RegistrationSituationEnum)
-                For Each n In EscolaStore.NotasFinais.Where(Function(x) x.IdMatricula = mat.Id)
+                For Each n In EscolaStore.NotasFinais.Where(Function(x) x.IdMatricula = m.Id)
                     If Not st.Notas.ContainsKey(n.Periodo) Then st.Notas(n.Periodo) = New List(Of Double)
                     st.Notas(n.Periodo).Add(n.Valor)
                 Next

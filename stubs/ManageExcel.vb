@@ -25,7 +25,7 @@ Namespace ManageExcel
         End Class
 
         ''' <summary>Colour index that leaves a cell without fill.</summary>
-        Private Const SemCor As Short = 64
+        Private Shared ReadOnly SemCor As Short = IndexedColors.Automatic.Index
 
         Private ReadOnly _workbook As New XSSFWorkbook()
         Private ReadOnly _estilos As New Dictionary(Of String, ICellStyle)
