@@ -249,8 +249,8 @@ Public Class DL54_AvaliacaoMedidasService
         idsOfertaTurno As List(Of Integer), idGrupoOpcao As Integer, idTipoDisciplina As Integer, idMatrizCurricular As Integer,
         momentos As List(Of OrganizacaoPeriodo), momentoAtual As OrganizacaoPeriodo, isSemestres As Boolean) As List(Of DL54_AvaliacaoAlunoDisciplina)
 
-        Dim discipDTO = New DL54_Disciplina(idDisciplina, idGrupoOpcao, idTipoDisciplina)
-        Dim avals As List(Of DL54_AvaliacaoAlunoDisciplina) = GetAlunos(app, anoLetivo, idTurma, idsOfertaTurno, discipDTO,
+        Dim disciplina = New DL54_Disciplina(idDisciplina, idGrupoOpcao, idTipoDisciplina)
+        Dim avals As List(Of DL54_AvaliacaoAlunoDisciplina) = GetAlunos(app, anoLetivo, idTurma, idsOfertaTurno, disciplina,
                                                                         idMatrizCurricular, momentos, momentoAtual, isSemestres)
 
         Dim toReturn As New List(Of DL54_AvaliacaoAlunoDisciplina)

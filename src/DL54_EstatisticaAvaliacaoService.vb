@@ -294,9 +294,9 @@ Partial Public Class DL54_EstatisticaAvaliacaoService
 
         ' Groups by the raw discipline JSON text, so each distinct text is parsed once and stays
         ' the key of the result.
-        Dim dictDsps = (From tp In avalsApi Group By tp.Disciplina Into Group).ToDictionary(Function(x) x.Disciplina, Function(z) z.Disciplina.FromJson(Of DTODisciplina))
-        Dim dctDspsNms = DL54_Service_PorAplicacao.HashNomesDisciplinas(app, (From y In dictDsps.Values Select y.IdDisciplina).ToList)
+        Dim disciplinasPorJson = (From tp In avalsApi Group By tp.Disciplina Into Group).ToDictionary(Function(x) x.Disciplina, Function(z) z.Disciplina.FromJson(Of DTODisciplina))
+        Dim nomesDisciplinas = DL54_Service_PorAplicacao.HashNomesDisciplinas(app, (From y In disciplinasPorJson.Values Select y.IdDisciplina).ToList)
 
-        Return dictDsps.ToDictionary(Function(x) x.Key, Function(z) New DL54_DisciplinaSimplesComNome(z.Value.IdDisciplina, z.Value.IdGrupo, z.Value.IdTipo, dctDspsNms.Try(z.Value.IdDisciplina, "")))
+        Return disciplinasPorJson.ToDictionary(Function(x) x.Key, Function(z) New DL54_DisciplinaSimplesComNome(z.Value.IdDisciplina, z.Value.IdGrupo, z.Value.IdTipo, nomesDisciplinas.Try(z.Value.IdDisciplina, "")))
     End Function
 End Class
